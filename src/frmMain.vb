@@ -4,7 +4,7 @@ Public Class frmMain
 
     'このエラーを回避するには Control.Invoke メソッドによってデリゲートを作成する
 
-    '①デリゲートを作成する
+    'デリゲートを作成する
     Public Delegate Sub txtMessage_Text_Delegate(ByVal value As String)
     Public Delegate Sub txtMessage_Scroll_Delegate()
     Public Delegate Sub btnCardID_Enable_Delegate(ByVal value As Boolean)
